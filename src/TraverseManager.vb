@@ -123,8 +123,9 @@ Public Class TraverseManager
                 Case "PATHTOREVERSE"
                     checkList.Add(Me.convertToPoints(mPathTo))
                 Case "MOVETO"
-                    ' A jump is marked by "#" instead of connecting points.
-                    checkList.Add("#")
+                    ' A jump is marked by "#" instead of connecting points; none is needed before the first
+                    ' item.
+                    If checkList.Count > 0 Then checkList.Add("#")
                 Case "SECTION"
                     checkList.Add(addSectionPoints(mPatIdx, mWhichPatEnd))
             End Select
@@ -164,6 +165,12 @@ Public Class TraverseManager
         Dim minorKey As String
         If mSewBorderMode <> "SEWBORDER" Then Exit Sub
         If mBorderSewn Then Exit Sub
+        If force Then
+            pathList.Add("#")
+            pathList.Add(convertToPoints(getBorderPath(0, 0, "FORWARD")))
+            mBorderSewn = True
+            Exit Sub
+        End If
         If mPatIdx = -1 Then Exit Sub
         Select Case scriptCmd
             Case "SECTION", "SECTIONREVERSE"
@@ -174,12 +181,6 @@ Public Class TraverseManager
         Dim idx As Integer = patVert(mPatIdx).getPointIdx(mWhichPatEnd)
         ' A section end that is not on the outline gives no anchor for the border.
         If idx < 0 Then     '--has no border points
-            Exit Sub
-        End If
-        If force Then
-            pathList.Add("#")
-            pathList.Add(convertToPoints(getBorderPath(0, 0, "FORWARD")))
-            mBorderSewn = True
             Exit Sub
         End If
         minorKey = maskVert(idx).whichEnd
