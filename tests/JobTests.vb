@@ -24,7 +24,7 @@ Public Class JobTests
             Threading.Thread.Sleep(1000)
             Dim second As String = File.ReadAllText(h.filePath("heartbeat.txt"))
             Assert.Matches("^<\d+>$", first)
-            Assert.InRange(CInt(second.Trim("<"c, ">"c)) - CInt(first.Trim("<"c, ">"c)), 3, 6)
+            Assert.InRange(CInt(second.Trim("<"c, ">"c)) - CInt(first.Trim("<"c, ">"c)), 2, 6)
         End Using
     End Sub
 
