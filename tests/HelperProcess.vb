@@ -57,6 +57,13 @@ Public Class HelperProcess
         Return New XmlUtils().extract(reply, "SOLUTION")
     End Function
 
+    ''' <summary>
+    ''' overlaps.txt split at "%": the outline's points, then the counts.
+    ''' </summary>
+    Public Function overlaps() As String()
+        Return New XmlUtils().extract(File.ReadAllText(filePath("overlaps.txt")), "OVERLAPS").Split("%"c)
+    End Function
+
     Public Function takeProgress() As String
         Dim record As String = ""
         If File.Exists(filePath("progress.txt")) Then record = File.ReadAllText(filePath("progress.txt"))

@@ -17,6 +17,11 @@ Public Class JobTests
         Return result
     End Function
 
+    Private Shared Sub loadSquareAndThreeLines(ByVal h As HelperProcess)
+        h.send("<COMMAND>load clip path</COMMAND>" & SQUARE)
+        h.send("<COMMAND>load subject path</COMMAND>" & THREELINES)
+    End Sub
+
     <Fact>
     Public Sub startWritesARisingHeartbeat()
         Using h As New HelperProcess
@@ -54,16 +59,14 @@ Public Class JobTests
             h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>CONTINUOUS</SEWBORDER>")
             ' The sewing outline is the first ring: one triangle of the bow tie with the ends of
             ' the piece of line crossing it.
-            Dim outline As String = New XmlUtils().extract(File.ReadAllText(h.filePath("overlaps.txt")), "OVERLAPS").Split("%"c)(0)
-            Assert.Contains(pointSet(outline), {corners(0, 0, 5, 5, 0, 10, 0, 2, 2, 2), corners(10, 0, 10, 10, 5, 5, 8, 2, 10, 2)})
+            Assert.Contains(pointSet(h.overlaps()(0)), {corners(0, 0, 5, 5, 0, 10, 0, 2, 2, 2), corners(10, 0, 10, 10, 5, 5, 8, 2, 10, 2)})
         End Using
     End Sub
 
     <Fact>
     Public Sub keepInKeepsThePartsInsideInEachMode()
         Using h As New HelperProcess
-            h.send("<COMMAND>load clip path</COMMAND>" & SQUARE)
-            h.send("<COMMAND>load subject path</COMMAND>" & THREELINES)
+            loadSquareAndThreeLines(h)
             Dim ends As HashSet(Of Tuple(Of Double, Double)) = corners(0, 2, 10, 2, 0, 5, 10, 5, 0, 8, 10, 8)
             Dim pieces() As String = h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>NONE</SEWBORDER>").Split("#"c)
             Assert.Equal(3, pieces.Length)
@@ -81,7 +84,7 @@ Public Class JobTests
             Dim sewn As String = h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>SEWBORDER</SEWBORDER>")
             ends.UnionWith(corners(0, 0, 10, 0, 10, 10, 0, 10))
             Assert.Equal(ends, pointSet(sewn))
-            Dim overlaps() As String = New XmlUtils().extract(File.ReadAllText(h.filePath("overlaps.txt")), "OVERLAPS").Split("%"c)
+            Dim overlaps() As String = h.overlaps()
             Assert.Equal(ends, pointSet(overlaps(0)))
             Assert.All(overlaps(1).Split(","c), Sub(count) Assert.InRange(CInt(count), 1, 2))
         End Using
@@ -90,8 +93,7 @@ Public Class JobTests
     <Fact>
     Public Sub keepOutKeepsThePartsOutsideInEachMode()
         Using h As New HelperProcess
-            h.send("<COMMAND>load clip path</COMMAND>" & SQUARE)
-            h.send("<COMMAND>load subject path</COMMAND>" & THREELINES)
+            loadSquareAndThreeLines(h)
             Dim pieces() As String = h.solution("<COMMAND>do keep out</COMMAND><SEWBORDER>NONE</SEWBORDER>").Split("#"c)
             Assert.Equal(6, pieces.Length)
             Dim outerEnds As HashSet(Of Tuple(Of Double, Double)) = corners(-5, 2, 15, 2, -5, 5, 15, 5, -5, 8, 15, 8)
