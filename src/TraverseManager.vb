@@ -379,6 +379,9 @@ Public Class TraverseManager
         Dim dangleResult As String = ""
         Dim within As New System.Text.StringBuilder
         within.Clear()
+        ' The node list starts with the node the walk leaves, as getBorderPath writes it, so the
+        ' overlap counts include the first edge.
+        within.Append(startIdx.ToString)
         idx = startIdx
         pathToBuffer = ""
         kResult = ""
@@ -426,6 +429,7 @@ Public Class TraverseManager
         Dim dangleResult As String
         Dim within As New System.Text.StringBuilder
         within.Clear()
+        within.Append(startIdx.ToString)
         ' The forward line has five fields: command, section, end, node list and distance. Only
         ' the first four are passed on, which is all parsePathScript reads.
         fPsIdx = Val(strList(1))

@@ -81,12 +81,12 @@ Public Class JobTests
             Assert.DoesNotContain("#", continuous)
             Assert.Equal(6, HelperProcess.points(continuous).Count)
             Assert.Equal(ends, pointSet(continuous))
+            ' The needle runs along the outline from 10,5 and from 0,5.
+            Assert.Equal({"10,10:0,10:0,8:0,5:0,2:0,0:10,0:10,2:10,5:10,8", "0,0,0,1,0,0,0,0,1,0"}, h.overlaps())
             Dim sewn As String = h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>SEWBORDER</SEWBORDER>")
             ends.UnionWith(corners(0, 0, 10, 0, 10, 10, 0, 10))
             Assert.Equal(ends, pointSet(sewn))
-            Dim overlaps() As String = h.overlaps()
-            Assert.Equal(ends, pointSet(overlaps(0)))
-            Assert.All(overlaps(1).Split(","c), Sub(count) Assert.InRange(CInt(count), 1, 2))
+            Assert.Equal("1,1,1,2,1,1,1,1,2,1", h.overlaps()(1))
         End Using
     End Sub
 
