@@ -33,9 +33,9 @@ Public Class PatEndPoints
         Dim uu As MyUtils = New MyUtils
         For Each p In pg
             If sb.Length = 0 Then
-                sb.Append((p.X * sca).ToString + "," & p.Y * sca)
+                sb.Append((p.X * sca).ToString(CultureInfo.InvariantCulture) + "," & (p.Y * sca).ToString(CultureInfo.InvariantCulture))
             Else
-                sb.Append(":" & (p.X * sca).ToString + "," & p.Y * sca)
+                sb.Append(":" & (p.X * sca).ToString(CultureInfo.InvariantCulture) + "," & (p.Y * sca).ToString(CultureInfo.InvariantCulture))
             End If
         Next
         mPathList = sb.ToString

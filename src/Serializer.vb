@@ -9,10 +9,10 @@ Public Class Serializer
     Public Sub serializeObject(ByVal sFileName As String, _
                                ByVal o As Object)
         ' Creates the file or overwrites it.
-        Dim writer As StreamWriter = New StreamWriter(sFileName)
-        Dim s As XmlSerializer = New XmlSerializer(o.GetType)
-        s.Serialize(writer, o)
-        writer.Close()
+        Using writer As StreamWriter = New StreamWriter(sFileName)
+            Dim s As XmlSerializer = New XmlSerializer(o.GetType)
+            s.Serialize(writer, o)
+        End Using
     End Sub
 
     ''' <summary>
@@ -22,10 +22,10 @@ Public Class Serializer
     Public Sub deSerializeObject(ByVal sFileName As String, _
                              ByRef o As Object)
         Dim s As XmlSerializer = New XmlSerializer(o.GetType)
-        Dim reader As StreamReader = _
+        Using reader As StreamReader = _
         New StreamReader(sFileName)
-        o = s.Deserialize(reader)
-        reader.Close()
+            o = s.Deserialize(reader)
+        End Using
     End Sub
 
     Public Function toXMLString(ByVal o As Object) As String

@@ -53,7 +53,7 @@ Public Class TraverseManager
         pathScript.Add("START -1 -1 X")
         ' Each section usually costs two script steps, a connector and the SECTION itself, so the
         ' count is doubled to scale progress from 20 to 80; with 5 sections, step 5 reports 20 +
-        ' 60 * 5 / 10 = 50.
+        ' 60 * 5 / 10 = 50. The few steps past that stay at 80, short of the final 100.
         mNumSections = mNumSections * 2
         ' Each pass reads the last script line and appends the next one. The loop ends only when
         ' findNextClosest writes DONE after every section has been consumed.
@@ -75,8 +75,8 @@ Public Class TraverseManager
             If mNumSections > 0 Then
                 kLoop += 1
                 kRaw = kLoop / mNumSections
-                prop = 20 + (60 * kRaw)
-                Call writeProgress(prop.ToString, "Optimizing..", "")
+                prop = Math.Min(20 + (60 * kRaw), 80)
+                Call writeProgress(prop.ToString(CultureInfo.InvariantCulture), "Optimizing..", "")
             End If
             If quit Then Exit Do
         Loop
@@ -188,7 +188,7 @@ Public Class TraverseManager
             Case "S"
                 If patVert(mPatIdx).startMaskIdx = -1 Then Exit Sub
             Case "E"
-                If patVert(mPatIdx).startMaskIdx = -1 Then Exit Sub
+                If patVert(mPatIdx).endMaskIdx = -1 Then Exit Sub
         End Select
         pathList.Add(convertToPoints(getBorderPath(idx, idx, "FORWARD")))
         mBorderSewn = True

@@ -58,7 +58,6 @@ Public Class TraversePoint
     mWhichEnd = whichEnd
     mUsed = False
     mTraversed = 0
-    mType = "I"
   End Sub
 
   ''' <summary>
@@ -255,7 +254,7 @@ Public Class TraversePoint
   ''' that part.
   ''' </summary>
   Public Function xyToString(Optional pScale As Object = 1) As Object
-    Return ((pScale * mXY.X).ToString + "," + (pScale * mXY.Y).ToString)
+    Return (Convert.ToString(pScale * mXY.X, CultureInfo.InvariantCulture) + "," + Convert.ToString(pScale * mXY.Y, CultureInfo.InvariantCulture))
   End Function
 
   Public Property sectionIdx As Integer

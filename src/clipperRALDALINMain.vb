@@ -116,6 +116,8 @@ ErrHandle:
         Dim fm As New fileManager
         ' Removing the heartbeat file lets the controller see the helper has stopped.
         fm.fileDelete(appPath() & "heartbeat.txt")
+        ' An unread record, as when the controller is gone, would keep the final record waiting.
+        fm.fileDelete(progressFileName)
         writeProgress("100")
         writeReply("terminated", "")
         System.Windows.Forms.Application.Exit()
@@ -160,7 +162,7 @@ ErrHandle:
                 End If
 
                 If returnString.Length > 0 Then returnString.Append(":")
-                returnString.Append((ip.X * undoMSCALE).ToString & "," & (ip.Y * undoMSCALE).ToString)
+                returnString.Append((ip.X * undoMSCALE).ToString(CultureInfo.InvariantCulture) & "," & (ip.Y * undoMSCALE).ToString(CultureInfo.InvariantCulture))
 
             Next
             ' After the loop, ip holds the last point written for this path.
@@ -184,7 +186,7 @@ ErrHandle:
         Else
 
             If firstPoint.X <> lastPoint.X OrElse firstPoint.Y <> lastPoint.Y Then
-                s.Append(":" & (firstPoint.X * undoMSCALE).ToString & "," & (firstPoint.Y * undoMSCALE).ToString)
+                s.Append(":" & (firstPoint.X * undoMSCALE).ToString(CultureInfo.InvariantCulture) & "," & (firstPoint.Y * undoMSCALE).ToString(CultureInfo.InvariantCulture))
             End If
         End If
 
@@ -213,8 +215,8 @@ ErrHandle:
             For j = 0 To sta.Length - 1
                 isteps = sta(j).Split(","c)
                 ' Scaled and rounded to integers, so "1.5,-0.25" becomes (1500,-250).
-                ip.X = Math.Round(Convert.ToDouble(isteps(0)) * MSCALE)
-                ip.Y = Math.Round(Convert.ToDouble(isteps(1)) * MSCALE)
+                ip.X = Math.Round(Convert.ToDouble(isteps(0), CultureInfo.InvariantCulture) * MSCALE)
+                ip.Y = Math.Round(Convert.ToDouble(isteps(1), CultureInfo.InvariantCulture) * MSCALE)
                 pth.Add(ip)
             Next
             ' SimplifyPolygon can split one self-intersecting ring into several rings, or drop it.
@@ -256,8 +258,8 @@ ErrHandle:
             pathHolder(i).Clear()
             For j = 0 To sta.Length - 1
                 isteps = sta(j).Split(","c)
-                ip.X = Math.Round(Convert.ToDouble(isteps(0)) * MSCALE)
-                ip.Y = Math.Round(Convert.ToDouble(isteps(1)) * MSCALE)
+                ip.X = Math.Round(Convert.ToDouble(isteps(0), CultureInfo.InvariantCulture) * MSCALE)
+                ip.Y = Math.Round(Convert.ToDouble(isteps(1), CultureInfo.InvariantCulture) * MSCALE)
                 pathHolder(i).Add(New IntPoint(ip))
             Next
 
@@ -300,7 +302,6 @@ ErrHandle:
                 sendResponse(True)
             Case "CONTINUOUS", "SEWBORDER"
                 writeReply("OK", "<SOLUTION>" & arrangePaths(sewBorder) & "</SOLUTION>")
-                writeProgress("100")
 
         End Select
 
@@ -355,7 +356,7 @@ ErrHandle:
         If xu.extract(s, "LOAD") <> "FALSE" Then loadSubjectPath(s, False, True)
         ' The offset is in input units, so 0.5 becomes 500. In Clipper, positive values grow
         ' outward and negative values shrink.
-        stepSize = Convert.ToDouble(xu.extract(s, "OFFSET")) * MSCALE
+        stepSize = Convert.ToDouble(xu.extract(s, "OFFSET"), CultureInfo.InvariantCulture) * MSCALE
         cornerType = xu.extract(s, "CORNERTYPE")
         Select Case cornerType
             ' An unrecognised CORNERTYPE leaves et at its default value, which is jtSquare.

@@ -9,7 +9,10 @@ Public Class HelperProcess
     Public ReadOnly progress As New List(Of String)
     Private mProcess As Process
 
-    Public Sub New()
+    ''' <summary>
+    ''' A culture such as "de_DE.UTF-8" starts the helper under it.
+    ''' </summary>
+    Public Sub New(Optional ByVal culture As String = "")
         Directory.CreateDirectory(folder)
         Dim built As String = AppDomain.CurrentDomain.BaseDirectory
         For Each name As String In {"WindowsApplication1.exe", "ClipperLib.dll", "Clipper2Lib.dll"}
@@ -19,6 +22,7 @@ Public Class HelperProcess
         Dim info As New ProcessStartInfo("mono", "WindowsApplication1.exe")
         info.WorkingDirectory = folder
         info.UseShellExecute = False
+        If culture <> "" Then info.EnvironmentVariables("LC_ALL") = culture
         mProcess = Process.Start(info)
         waitFor(Function() File.Exists(filePath("heartbeat.txt")))
     End Sub

@@ -78,6 +78,9 @@ Public Class JobTests
                 Assert.Equal(10, Math.Abs(p(0).Item1 - p(1).Item1))
             Next
             Dim continuous As String = h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>CONTINUOUS</SEWBORDER>")
+            ' One final record per command: none is left over for the next command.
+            Threading.Thread.Sleep(500)
+            Assert.False(File.Exists(h.filePath("progress.txt")))
             Assert.DoesNotContain("#", continuous)
             Assert.Equal(6, HelperProcess.points(continuous).Count)
             Assert.Equal(ends, pointSet(continuous))
@@ -87,6 +90,14 @@ Public Class JobTests
             ends.UnionWith(corners(0, 0, 10, 0, 10, 10, 0, 10))
             Assert.Equal(ends, pointSet(sewn))
             Assert.Equal("1,1,1,2,1,1,1,1,2,1", h.overlaps()(1))
+        End Using
+        ' A culture with a decimal comma still reads and writes decimal points.
+        Using h As New HelperProcess("de_DE.UTF-8")
+            h.send("<COMMAND>load clip path</COMMAND><PATH>0,0:2.5,0:2.5,2.5:0,2.5</PATH>")
+            h.send("<COMMAND>load subject path</COMMAND><PATH>-1,1.5:3,1.5#-1,0.5:1,0.5</PATH>")
+            Assert.Equal("0,1.5:2.5,1.5:0,1.5#0,0.5:1,0.5:0,0.5", h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>NONE</SEWBORDER>"))
+            Assert.Equal("1,0.5:0,0.5:0,1.5:2.5,1.5", h.solution("<COMMAND>do keep in</COMMAND><SEWBORDER>CONTINUOUS</SEWBORDER>"))
+            Assert.Equal("3,3:-0.5,3:-0.5,-0.5:3,-0.5:3,3", h.solution("<COMMAND>do poly offset</COMMAND><OFFSET>0.5</OFFSET><CORNERTYPE>MITER</CORNERTYPE><PATH>0,0:2.5,0:2.5,2.5:0,2.5</PATH>"))
         End Using
     End Sub
 
@@ -172,6 +183,10 @@ Public Class JobTests
     <Fact>
     Public Sub stopRepliesTerminatedAndExits()
         Using h As New HelperProcess
+            ' A record left unread, as when the controller is gone, does not hold up the stop.
+            File.WriteAllText(h.filePath("progress.txt"), "<PROGRESS>100</PROGRESS>")
+            File.WriteAllText(h.filePath("runstop.txt"), "<STOP>")
+            HelperProcess.waitFor(Function() File.Exists(h.filePath("replyFile.txt")))
             h.stopHelper()
             Assert.False(File.Exists(h.filePath("heartbeat.txt")))
             Assert.Equal("<STATUS>terminated</STATUS>" & vbCrLf & "<CONTENT></CONTENT>", File.ReadAllText(h.filePath("replyFile.txt")))
