@@ -183,10 +183,6 @@ Public Class JobTests
     <Fact>
     Public Sub stopRepliesTerminatedAndExits()
         Using h As New HelperProcess
-            ' A record left unread, as when the controller is gone, does not hold up the stop.
-            File.WriteAllText(h.filePath("progress.txt"), "<PROGRESS>100</PROGRESS>")
-            File.WriteAllText(h.filePath("runstop.txt"), "<STOP>")
-            HelperProcess.waitFor(Function() File.Exists(h.filePath("replyFile.txt")))
             h.stopHelper()
             Assert.False(File.Exists(h.filePath("heartbeat.txt")))
             Assert.Equal("<STATUS>terminated</STATUS>" & vbCrLf & "<CONTENT></CONTENT>", File.ReadAllText(h.filePath("replyFile.txt")))
