@@ -12,9 +12,9 @@ Public Class MyUtils
     Public Function getAlpha(ByVal p1 As IntPoint, ByVal p2 As IntPoint, ByVal p As IntPoint) As Double
         mContext = "MuUtils/getAlpha"
         Dim alpha As Double = -1 '/* the alpha value is between 0 and 1 where 1 is just shy of p2 between p1 (0) and p2*/
-        ' The distance is scaled by 0.001, so the 0.005 limit allows 5 units off the line; the -1
+        ' The distance is scaled by undoMSCALE, so the 0.005 limit allows 5 units off the line; the -1
         ' for equal end points also fails this test.
-        Dim dist As Double = distancePointToLine(p1, p2, p) * 0.001
+        Dim dist As Double = distancePointToLine(p1, p2, p) * undoMSCALE
         If (dist < 0 Or dist > 0.005) Then '/* 5 units error allowed */
             Return alpha
         End If

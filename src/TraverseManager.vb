@@ -96,7 +96,7 @@ Public Class TraverseManager
         count = 0
         Do While True
             If s1.Length > 0 Then s1.Append(":")
-            s1.Append(maskVert(count).xyToString(0.001))
+            s1.Append(maskVert(count).xyToString(undoMSCALE))
             If s2.Length > 0 Then s2.Append(",")
             s2.Append(maskVert(count).traversed.ToString)
             count = maskVert(count).nextIdx
@@ -204,7 +204,7 @@ Public Class TraverseManager
         Dim k() As String = s.Split(",")
         For i = 0 To k.Count - 1
             idx = Val(k(i))
-            answer.Append(maskVert(idx).xyToString(0.001) & ":")
+            answer.Append(maskVert(idx).xyToString(undoMSCALE) & ":")
         Next
         Return answer.ToString.Substring(0, answer.Length - 1)
     End Function
@@ -622,7 +622,7 @@ Public Class TraverseManager
         i = 0
         For Each points In solution
             patVert(i) = New PatEndPoints
-            patVert(i).make(points, 0.001F)
+            patVert(i).make(points, undoMSCALE)
             answer.Append(i.ToString)
             answer.Append(",")
             i += 1
