@@ -30,7 +30,6 @@ Public Class PatEndPoints
         Dim p As IntPoint = New IntPoint
         Dim sb As StringBuilder = New StringBuilder
         sb.Clear()
-        Dim uu As MyUtils = New MyUtils
         For Each p In pg
             If sb.Length = 0 Then
                 sb.Append((p.X * sca).ToString(CultureInfo.InvariantCulture) + "," & (p.Y * sca).ToString(CultureInfo.InvariantCulture))
@@ -100,7 +99,6 @@ Public Class PatEndPoints
         Dim p As IntPoint = New IntPoint
         Dim sb As StringBuilder = New StringBuilder
         sb.Clear()
-        Dim uu As MyUtils = New MyUtils
         For Each p In pg
             sb.Append((p.X * sca).ToString + "," & p.Y * sca & ":")
         Next

@@ -45,7 +45,7 @@ Public Class TraverseManager
         Call writeProgress("20", "Optimizing..", "")
         Dim kLoop As Integer
         Dim kRaw, prop As Double
-        Dim apath, kCmd As String
+        Dim apath As String
         Dim quit As Boolean = False
         pathScript.Clear()
         ' Script lines are "command section end path", space separated; -1 and X mean no section
@@ -59,8 +59,7 @@ Public Class TraverseManager
         ' findNextClosest writes DONE after every section has been consumed.
         Do While True
             parsePathScript()
-            kCmd = scriptCmd
-            Select Case kCmd
+            Select Case scriptCmd
                 Case "START"
                     getFirstdanglePath()
                 Case "NO-DANGLES"
@@ -436,7 +435,7 @@ Public Class TraverseManager
         fWhichEnd = strList(2)
         ppList = strList(3)
         fDist = Val(strList(4))
-        pCntrl = "PATHTO " & fPsIdx & " " & fWhichEnd.ToString & " " & ppList
+        pCntrl = "PATHTO " & fPsIdx & " " & fWhichEnd & " " & ppList
         dist = 0.0#
         idx = startIdx
         pathToBuffer = ""
@@ -501,11 +500,9 @@ Public Class TraverseManager
     End Function
     Private Sub addSection()
         mContext = "TraverseManager/addSection"
-        Dim saveIdx As Integer
-        saveIdx = mPatIdx
         ' The end recorded is the one named by the connector line that reached this section.
         pathScript.Add("SECTION " & mPatIdx.ToString & " " & mWhichPatEnd & " X")
-        Call consumePatSection(saveIdx)
+        Call consumePatSection(mPatIdx)
     End Sub
 
     Private Sub consumePatSection(ByVal patIdx As Integer)
@@ -582,8 +579,7 @@ Public Class TraverseManager
     Private Sub initMaskVert(ByVal clipPath As List(Of List(Of IntPoint)), ByVal solutionSize As Integer)
         mContext = "TraverseManager/initMaskVert"
         Dim kPath As New List(Of IntPoint)
-        For Each kPath1 As List(Of IntPoint) In clipPath
-            kPath = kPath1
+        For Each kPath In clipPath
             Exit For
         Next
         ' Room for every outline vertex plus one node per section end, each end being inserted at
@@ -594,8 +590,7 @@ Public Class TraverseManager
         Dim idx As Integer = 0
 
         maskVertMax = kPath.Count - 1
-        For Each p1 As IntPoint In kPath
-            p = p1
+        For Each p In kPath
             addVertex(maskVert, p, idx, maskVertMax)
             idx += 1
         Next
@@ -881,7 +876,7 @@ Public Class TraverseManager
         ' from it to its next node was walked; the list "4,5,6" adds one to nodes 4 and 5.
         For i = 0 To k.Count - 2
             idx = Val(k(i))
-            maskVert(Val(k(i))).traversed += 1
+            maskVert(idx).traversed += 1
         Next
     End Sub
     Private Sub setAdjacancyInfo()
