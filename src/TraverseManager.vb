@@ -107,51 +107,51 @@ Public Class TraverseManager
     End Sub
     Private Function buildPaths() As String
         mContext = "TraverseManager/buildPaths"
-        Dim checkList As New List(Of String)
-        checkList.Clear()
+        Dim pathList As New List(Of String)
+        pathList.Clear()
         Call writeProgress("90", "Building Data..", "")
         For Each strLine As String In pathScript
             parsePathScript(strLine)
             ' Before each line the whole border may be sewn once, as a full loop from the outline
             ' node of the section about to be added; getBorderPath also adds this loop to the
             ' overlap counts.
-            Call addBorder(checkList, False)
+            Call addBorder(pathList, False)
             Select Case scriptCmd
                 Case "PATHTO"
-                    checkList.Add(Me.convertToPoints(mPathTo))
+                    pathList.Add(Me.convertToPoints(mPathTo))
                 Case "PATHTOREVERSE"
-                    checkList.Add(Me.convertToPoints(mPathTo))
+                    pathList.Add(Me.convertToPoints(mPathTo))
                 Case "MOVETO"
                     ' A jump is marked by "#" instead of connecting points; none is needed before the first
                     ' item.
-                    If checkList.Count > 0 Then checkList.Add("#")
+                    If pathList.Count > 0 Then pathList.Add("#")
                 Case "SECTION"
-                    checkList.Add(addSectionPoints(mPatIdx, mWhichPatEnd))
+                    pathList.Add(addSectionPoints(mPatIdx, mWhichPatEnd))
             End Select
         Next
         Call writeProgress("95", "Building Data..", "")
         ' If the border was not sewn during the replay it is added after a jump, as a full loop
         ' from node 0 back to node 0.
-        Call addBorder(checkList, True)
+        Call addBorder(pathList, True)
         Dim answer As New System.Text.StringBuilder
         answer.Clear()
-        Dim mathStr As String = ""
-        Dim scriptItem As String = "DUMMY"
-        Dim pointItem As String = ""
+        Dim pathItem As String = ""
+        Dim lastPoint As String = "DUMMY"
+        Dim firstPoint As String = ""
         Dim myUtils As New MyUtils
-        For Each mathStr In checkList
-            pointItem = myUtils.getStartItem(mathStr, ":")
+        For Each pathItem In pathList
+            firstPoint = myUtils.getStartItem(pathItem, ":")
             ' Drops the first point of an item when it equals the last point of the previous one,
             ' so a connector and the section it reaches share one point: "a:b" then "b:c" give
             ' "a:b:c". "DUMMY" keeps the first item whole.
-            If pointItem = scriptItem Then
-                mathStr = myUtils.removeStartItem(mathStr, ":")
+            If firstPoint = lastPoint Then
+                pathItem = myUtils.removeStartItem(pathItem, ":")
             End If
-            If mathStr.Length > 0 Then
-                answer.Append(mathStr)
+            If pathItem.Length > 0 Then
+                answer.Append(pathItem)
                 answer.Append(":")
             End If
-            scriptItem = myUtils.getEndItem(mathStr, ":")
+            lastPoint = myUtils.getEndItem(pathItem, ":")
         Next
         ' Removes the trailing ":" and turns each jump marker into a bare "#": "a:b:#:c" becomes
         ' "a:b#c". Needs at least one non-empty item.
@@ -673,18 +673,18 @@ Public Class TraverseManager
     End Sub
     Private Sub insertIntersection(ByVal mIdx As Integer, ByVal pIdx As Integer, ByVal whichEnd As String, ByVal p As IntPoint, ByVal alpha As Double)
         mContext = "TraverseManager/insertIntersection"
-        Dim prior As Integer
+        Dim following As Integer
         Dim cur As Integer = mIdx
-        Dim keepLooking As Boolean = False
-        prior = 0
+        Dim inserted As Boolean = False
+        following = 0
         maskVert(intersectIdx) = New TraversePoint
         maskVert(intersectIdx).makeIntersect(p, intersectIdx, alpha, "I", pIdx, whichEnd)
         ' Walks from the edge's first vertex through nodes already linked after it until insertMe
         ' accepts cur and its next node; the loop has no other exit.
-        Do Until keepLooking
-            prior = maskVert(cur).nextIdx
-            keepLooking = maskVert(intersectIdx).insertMe(maskVert(cur), maskVert(prior))
-            cur = prior
+        Do Until inserted
+            following = maskVert(cur).nextIdx
+            inserted = maskVert(intersectIdx).insertMe(maskVert(cur), maskVert(following))
+            cur = following
         Loop
         Select Case whichEnd
             Case "S"
@@ -712,13 +712,13 @@ Public Class TraverseManager
     Public Sub getdangles()
         mContext = "TraverseManager/getDangles"
         Dim dSb As New System.Text.StringBuilder : dSb.Clear()
-        Dim hSewType As String
+        Dim sectionType As String
         ' Dangles are counted in attachedCount too, which is why consumePatSection lowers both
         ' counters for them.
         attachedCount = 0
         For idx As Integer = 0 To patVert.Count - 1
-            hSewType = patVert(idx).getSectionType
-            Select Case hSewType
+            sectionType = patVert(idx).getSectionType
+            Select Case sectionType
                 Case "ATTACHED"
                     attachedCount += 1
                 Case "DANGLE"
